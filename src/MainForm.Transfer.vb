@@ -42,7 +42,7 @@ Partial Public Class MainForm
         pauseButton.Text = "Pause"
         ' Only the text before the first space is used as the target, so anything after it in
         ' a list entry is dropped.
-        Dim target = peers.Text.Split(" "c, StringSplitOptions.None)(0)
+        Dim target = peers.Text.Split(" "c)(0)
         ' Control values are read here on the UI thread, because the worker thread must not
         ' touch controls.
         Dim pairingCode = pair.Text

@@ -354,7 +354,7 @@ Public Class MainForm
     End Sub
 
     Private Sub ReportProgress(done As Long, total As Long, currentPath As String)
-        Dim now As Long = Environment.TickCount64
+        Dim now As Long = Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000)
         ' Updates are limited to one per 100 ms. The final call, where done equals total,
         ' always gets through so the bar ends at 100%.
         If done <> total AndAlso now - Threading.Interlocked.Read(lastProgress) < 100 Then Exit Sub
@@ -362,7 +362,7 @@ Public Class MainForm
         Ui(New Action(Sub()
                           ' A total of zero shows as 100%. For example, 512 of 2048 bytes
                           ' gives 25.
-                          bar.Value = If(total = 0, 100, CInt(Math.Clamp(done / total * 100.0, 0.0, 100.0)))
+                          bar.Value = If(total = 0, 100, CInt(Math.Max(0.0, Math.Min(done / total * 100.0, 100.0))))
                           state.Text = FormatSize(done) & " / " & FormatSize(total) & " — " & currentPath
                       End Sub))
     End Sub

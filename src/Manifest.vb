@@ -22,7 +22,7 @@ Public Class Manifest
     ''' </summary>
     Public Function BatchId() As String
         Dim bytes = JsonSerializer.SerializeToUtf8Bytes(Me)
-        Return Convert.ToHexString(SHA256.HashData(bytes)).Substring(0, 24)
+        Return Sha256Hex(bytes).Substring(0, 24)
     End Function
 End Class
 
@@ -57,7 +57,7 @@ Public Module FilePolicy
 
         For Each segment In relative.Replace("/"c, "\"c).Split("\"c)
             If segment = "" OrElse segment = "." OrElse segment = ".." OrElse segment.EndsWith(".") OrElse segment.EndsWith(" ") OrElse
-               segment.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0 Then
+               segment.Any(Function(c) c < " "c OrElse "\/:*?""<>|".Contains(c)) Then
                 Throw New IOException("Unsafe path component.")
             End If
             ' Devices are matched on the part before the first dot, so "con.txt" is checked as
@@ -101,8 +101,15 @@ Public Module FilePolicy
     End Function
 
     Public Async Function HashFile(path As String, ct As Threading.CancellationToken) As Task(Of String)
-        Using stream As New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read, 131072, useAsync:=True)
-            Return Convert.ToHexString(Await SHA256.HashDataAsync(stream, ct))
+        Using stream As New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read, 131072, useAsync:=True), sha = SHA256.Create()
+            ' Hashed a block at a time so that ct can stop a large file.
+            Dim buffer(131071) As Byte, count As Integer
+            Do
+                count = Await stream.ReadAsync(buffer, 0, buffer.Length, ct)
+                sha.TransformBlock(buffer, 0, count, Nothing, 0)
+            Loop While count > 0
+            sha.TransformFinalBlock(buffer, 0, 0)
+            Return ToHex(sha.Hash)
         End Using
     End Function
 

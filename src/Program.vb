@@ -7,7 +7,6 @@ Friend Module Program
             Environment.ExitCode = SelfTests.Run().GetAwaiter().GetResult()
             Exit Sub
         End If
-        Application.SetHighDpiMode(HighDpiMode.SystemAware)
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
         Dim form As New MainForm()

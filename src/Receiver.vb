@@ -15,7 +15,7 @@ Public Class Receiver
     ''' valid only while this instance lives.
     ''' </summary>
     Private ReadOnly cert As X509Certificate2 = Protocol.NewCertificate()
-    Private ReadOnly secret As String = Convert.ToHexString(RandomNumberGenerator.GetBytes(16))
+    Private ReadOnly secret As String = ToHex(RandomBytes(16))
     Private ReadOnly stopSource As New CancellationTokenSource()
     Private listener As TcpListener
     Private discovery As UdpClient
@@ -96,11 +96,18 @@ Public Class Receiver
         ' progress never uses a disposed certificate.
         If serving IsNot Nothing Then serving.ContinueWith(Sub(t) cert.Dispose(), TaskScheduler.Default) Else cert.Dispose()
     End Sub
+    Private Shared Function FixedTimeEquals(a As Byte(), b As Byte()) As Boolean
+        If a.Length <> b.Length Then Return False
+        Dim difference = 0
+        For i = 0 To a.Length - 1 : difference = difference Or (a(i) Xor b(i)) : Next
+        Return difference = 0
+    End Function
     Private Async Function DiscoverLoop() As Task
+        Dim reply = Encoding.UTF8.GetBytes("PCTRANSFER_V1|" & Environment.MachineName & "|" & port)
         Try
             While Not stopSource.IsCancellationRequested
-                Dim r = Await discovery.ReceiveAsync(stopSource.Token)
-                If Encoding.UTF8.GetString(r.Buffer) = "PCTRANSFER_DISCOVER_V1" Then Await discovery.SendAsync(Encoding.UTF8.GetBytes("PCTRANSFER_V1|" & Environment.MachineName & "|" & port), r.RemoteEndPoint, stopSource.Token)
+                Dim r = Await discovery.ReceiveAsync()
+                If Encoding.UTF8.GetString(r.Buffer) = "PCTRANSFER_DISCOVER_V1" Then Await discovery.SendAsync(reply, reply.Length, r.RemoteEndPoint)
             End While
         Catch ex As Exception When stopSource.IsCancellationRequested
         Catch ex As Exception
@@ -112,20 +119,19 @@ Public Class Receiver
             Try
                 ' Connections are handled one at a time, because each one is awaited before the
                 ' next accept.
-                Using client = Await listener.AcceptTcpClientAsync(stopSource.Token)
-                    Using connectionTokens = CancellationTokenSource.CreateLinkedTokenSource(stopSource.Token)
+                Using client = Await listener.AcceptTcpClientAsync()
+                    ' Socket reads take no token on .NET Framework, so the token closes the
+                    ' connection to end them.
+                    Using connectionTokens = CancellationTokenSource.CreateLinkedTokenSource(stopSource.Token), closing = connectionTokens.Token.Register(Sub() client.Close())
                         connectionTokens.CancelAfter(TimeSpan.FromSeconds(20))
                         Using tls As New SslStream(client.GetStream(), leaveInnerStreamOpen:=False)
-                            Await tls.AuthenticateAsServerAsync(New SslServerAuthenticationOptions With {
-                                .ServerCertificate = cert,
-                                .EnabledSslProtocols = SslProtocols.Tls12 Or SslProtocols.Tls13
-                            }, connectionTokens.Token)
+                            Await tls.AuthenticateAsServerAsync(cert, False, SslProtocols.Tls12 Or SslProtocols.Tls13, False)
 
                             Dim hello = Await Protocol.ReadMessage(tls, connectionTokens.Token)
                             ' The 20-second limit covers only the TLS handshake and the hello.
                             ' FixedTimeEquals compares in constant time and returns false when the
                             ' lengths differ.
-                            If hello.Kind <> "hello" OrElse hello.Token Is Nothing OrElse Not CryptographicOperations.FixedTimeEquals(Encoding.UTF8.GetBytes(hello.Token), Encoding.UTF8.GetBytes(secret)) Then Throw New IOException("Pairing code rejected.")
+                            If hello.Kind <> "hello" OrElse hello.Token Is Nothing OrElse Not FixedTimeEquals(Encoding.UTF8.GetBytes(hello.Token), Encoding.UTF8.GetBytes(secret)) Then Throw New IOException("Pairing code rejected.")
                             ' After pairing, 30 minutes are allowed for the manifest and the
                             ' user's approval.
                             connectionTokens.CancelAfter(TimeSpan.FromMinutes(30))
@@ -167,7 +173,7 @@ Public Class Receiver
             ' The partial name is the hex SHA-256 of the relative path, which is stable for a
             ' given path. A later batch with the same path in the same root reopens the same
             ' partial and resumes it.
-            Dim partialName = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(entry.RelativePath))) & ".part", partialPath = FilePolicy.SafeDestination(partials, partialName)
+            Dim partialName = Sha256Hex(Encoding.UTF8.GetBytes(entry.RelativePath)) & ".part", partialPath = FilePolicy.SafeDestination(partials, partialName)
             Dim offset As Long
             If File.Exists(finalPath) Then
                 ' An existing final file is accepted only if it has the same size and hash. Its
@@ -188,9 +194,9 @@ Public Class Receiver
                     While remaining > 0
                         ' The CInt cannot overflow, because the count never exceeds the buffer
                         ' length.
-                        Dim count = Await s.ReadAsync(buffer.AsMemory(0, CInt(Math.Min(buffer.Length, remaining))), ct)
+                        Dim count = Await s.ReadAsync(buffer, 0, CInt(Math.Min(buffer.Length, remaining)), ct)
                         If count = 0 Then Throw New EndOfStreamException()
-                        Await output.WriteAsync(buffer.AsMemory(0, count), ct)
+                        Await output.WriteAsync(buffer, 0, count, ct)
                         remaining -= count
                         ' Progress is the bytes of finished files plus the bytes of the current
                         ' one received so far.
@@ -205,9 +211,9 @@ Public Class Receiver
                     Throw New IOException("Integrity check failed. Retry to resend this file.")
                 End If
                 FilePolicy.SafeDestination(root, entry.RelativePath)
-                ' With overwrite False, the move throws if a file appeared at finalPath in the
-                ' meantime.
-                File.Move(partialPath, finalPath, False)
+                ' File.Move never overwrites, so the move throws if a file appeared at finalPath
+                ' in the meantime.
+                File.Move(partialPath, finalPath)
                 File.SetLastWriteTimeUtc(finalPath, entry.ModifiedUtc)
             End If
             done += entry.Size

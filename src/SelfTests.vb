@@ -34,9 +34,9 @@ Public Module SelfTests
             IO.Directory.CreateDirectory(destination)
 
             Dim bigFile = IO.Path.Combine(source, "sample.bin")
-            Await IO.File.WriteAllBytesAsync(bigFile, RandomNumberGenerator.GetBytes(16 * 1024 * 1024))
+            IO.File.WriteAllBytes(bigFile, RandomBytes(16 * 1024 * 1024))
             Dim emptyFile = IO.Path.Combine(source, "empty.txt")
-            Await IO.File.WriteAllTextAsync(emptyFile, "")
+            IO.File.WriteAllText(emptyFile, "")
 
             Dim manifest As New Manifest()
             manifest.Directories.Add("D\Photos\EmptyFolder")
@@ -66,7 +66,7 @@ Public Module SelfTests
 
             Check(FilePolicy.Category("photo.JPG") = "Pictures" AndAlso FilePolicy.Category("a.pdf") = "Documents", "Category auto-detection")
             IO.Directory.CreateDirectory(IO.Path.Combine(source, "AppData"))
-            Await IO.File.WriteAllTextAsync(IO.Path.Combine(source, "AppData", "secret.txt"), "excluded")
+            IO.File.WriteAllText(IO.Path.Combine(source, "AppData", "secret.txt"), "excluded")
             Dim scanned = Await FilePolicy.Scan({source}, Sub(s) Return, Threading.CancellationToken.None)
             ' Expects only sample.bin and empty.txt. The file under AppData must be skipped.
             Check(scanned.Files.Count = 2, "Scanner excludes protected folders and detects selected files")
@@ -142,7 +142,7 @@ Public Module SelfTests
                     Check(True, "Retry verifies and skips already complete files")
 
                     ' Existing different content must not be silently overwritten.
-                    Await IO.File.WriteAllTextAsync(IO.Path.Combine(retryDirectory, "D\Photos\empty.txt"), "do not overwrite")
+                    IO.File.WriteAllText(IO.Path.Combine(retryDirectory, "D\Photos\empty.txt"), "do not overwrite")
                     Await MustFail(Function() Sender.Send("127.0.0.1", pairingCode, manifest, receiverCancel, Sub(a, b, c) Return, timeout.Token, port), "Existing different file refuses overwrite")
 
                     ' Another destination retains the partial file from an interrupted

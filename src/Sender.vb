@@ -12,13 +12,13 @@ Public Module Sender
            Not System.Text.RegularExpressions.Regex.IsMatch(parts(1), "^[A-Fa-f0-9]{32}$") Then _
            Throw New IOException("Paste the complete pairing code shown on the destination PC.")
 
-        Using client As New TcpClient()
-            Await client.ConnectAsync(host.Trim(), port, ct)
+        ' Connect, handshake and socket reads take no token on .NET Framework, so ct closes the
+        ' connection to end them.
+        Using client As New TcpClient(), closing = ct.Register(Sub() client.Close())
+            Await client.ConnectAsync(host.Trim(), port)
             Using ssl As New SslStream(client.GetStream(),
                                           False, Function(_s, certificate, _c, _e) certificate IsNot Nothing AndAlso Protocol.Fingerprint(certificate).Equals(parts(0), StringComparison.OrdinalIgnoreCase))
-                Await ssl.AuthenticateAsClientAsync(New SslClientAuthenticationOptions With
-                                                       {.TargetHost = "PCTransfer",
-                                                        .EnabledSslProtocols = SslProtocols.Tls12 Or SslProtocols.Tls13}, ct)
+                Await ssl.AuthenticateAsClientAsync("PCTransfer", Nothing, SslProtocols.Tls12 Or SslProtocols.Tls13, False)
                 Await Protocol.WriteMessage(ssl, New WireMessage With {.Kind = "hello", .Token = parts(1).ToUpperInvariant()}, ct)
                 If (Await Protocol.ReadMessage(ssl, ct)).Kind <> "paired" Then Throw New IOException("Pairing failed.")
                 Await Protocol.WriteMessage(ssl, New WireMessage With {.Kind = "manifest", .Manifest = m}, ct)
@@ -37,9 +37,9 @@ Public Module Sender
                             pause.Wait(ct)
                             ' The read is capped at the bytes left in the manifest size, so a file
                             ' that grew still sends exactly f.Size bytes.
-                            Dim r = Await fs.ReadAsync(b.AsMemory(0, CInt(Math.Min(b.Length, f.Size - fs.Position))), ct)
+                            Dim r = Await fs.ReadAsync(b, 0, CInt(Math.Min(b.Length, f.Size - fs.Position)), ct)
                             If r = 0 Then Throw New IOException("Source file changed.")
-                            Await ssl.WriteAsync(b.AsMemory(0, r), ct)
+                            Await ssl.WriteAsync(b, 0, r, ct)
                             progress(sent + fs.Position, total, f.RelativePath)
                         Loop
                     End Using
@@ -74,7 +74,7 @@ Public Module Sender
             Next
             For Each t In targets
                 ' A failed send to one address does not stop the other broadcasts.
-                Try : Await u.SendAsync(q, New System.Net.IPEndPoint(System.Net.IPAddress.Parse(t), 45872), ct) : Catch ex As SocketException : End Try
+                Try : Await u.SendAsync(q, q.Length, New System.Net.IPEndPoint(System.Net.IPAddress.Parse(t), 45872)) : Catch ex As SocketException : End Try
             Next
             ' Waiting stops after 2.5 seconds without an error. Only cancellation by the caller is
             ' rethrown.
@@ -82,7 +82,7 @@ Public Module Sender
                 w.CancelAfter(2500)
                 Try
                     While True
-                        Dim a = Await u.ReceiveAsync(w.Token)
+                        Dim a = Await u.ReceiveAsync().WaitAsync(w.Token)
                         Dim p = Text.Encoding.UTF8.GetString(a.Buffer).Split("|"c)
                         ' Replies must have three fields and advertise port 45873, whatever port
                         ' Send is later given.
