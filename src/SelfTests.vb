@@ -202,6 +202,14 @@ Public Module SelfTests
                 End Using
             End Using
 
+            ' With the setting pointing at this machine, discovery finds a receiver that advertises
+            ' on the standard ports.
+            Environment.SetEnvironmentVariable("PCTRANSFER_DISCOVERY_ADDRESS", "127.0.0.1")
+            Using advertised = New Receiver(destination, accept, Sub(s) Return, Sub(a, b, c) Return)
+                advertised.Start(True)
+                Check((Await Sender.Discover(Threading.CancellationToken.None)).Any(Function(p) p.StartsWith("127.0.0.1 — ")), "Discovery setting finds this machine's receiver")
+            End Using
+
             lines.Add("All automated tests passed. Two physical PCs / firewall traversal were not tested.")
             Return 0
         Catch ex As Exception

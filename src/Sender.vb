@@ -60,9 +60,12 @@ Public Module Sender
         Using u As New UdpClient(AddressFamily.InterNetwork)
             u.EnableBroadcast = True
             Dim q = Text.Encoding.UTF8.GetBytes("PCTRANSFER_DISCOVER_V1")
-            Dim targets As New HashSet(Of String) From {"255.255.255.255"}
+            ' PCTRANSFER_DISCOVERY_ADDRESS, when set, is the only target (127.0.0.1 for a try on one
+            ' machine), in place of the broadcasts.
+            Dim setting = Environment.GetEnvironmentVariable("PCTRANSFER_DISCOVERY_ADDRESS")
+            Dim targets As New HashSet(Of String) From {If(setting, "255.255.255.255")}
             For Each adapter In NetworkInterface.GetAllNetworkInterfaces()
-                If adapter.OperationalStatus = OperationalStatus.Up Then
+                If adapter.OperationalStatus = OperationalStatus.Up AndAlso setting Is Nothing Then
                     For Each u4 In adapter.GetIPProperties().UnicastAddresses
                         If u4.Address.AddressFamily = AddressFamily.InterNetwork Then
                             Dim ip = u4.Address.GetAddressBytes(), mask = u4.IPv4Mask.GetAddressBytes(), b(3) As Byte
