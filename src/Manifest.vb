@@ -128,11 +128,14 @@ Public Module FilePolicy
                     report("Excluded protected/hidden/link path: " & entry)
                     Continue While
                 End If
+                ' Paths are recorded with the drive letter in place of the root, e.g. "D:\Photos"
+                ' becomes "D\Photos". A root without a drive letter, such as "/" under Mono, is
+                ' left out, so "/tmp/src" becomes "tmp/src".
+                Dim rootName = If(Path.GetPathRoot(entry).EndsWith(":\"), Path.GetPathRoot(entry).Substring(0, 1).ToUpperInvariant() & "\", "")
                 If Directory.Exists(entry) Then
                     Dim relativeFolder = entry.Substring(Path.GetPathRoot(entry).Length).TrimEnd("\"c)
-                    ' Folders are recorded with the drive letter in place of the root, e.g.
-                    ' "D:\Photos" becomes "D\Photos". The bare root is not recorded.
-                    If relativeFolder <> "" Then result.Directories.Add(Path.GetPathRoot(entry).Substring(0, 1).ToUpperInvariant() & "\" & relativeFolder)
+                    ' The bare root is not recorded.
+                    If relativeFolder <> "" Then result.Directories.Add(rootName & relativeFolder)
                     ' InvalidOperationException is not caught below, so passing a limit aborts
                     ' the whole scan rather than skipping one entry.
                     If result.Directories.Count > 100000 Then Throw New InvalidOperationException("Select fewer than 100,000 folders per batch.")
@@ -141,10 +144,9 @@ Public Module FilePolicy
                 End If
                 Dim info As New FileInfo(entry)
                 Dim rel = info.FullName.Substring(Path.GetPathRoot(entry).Length)
-                Dim rootName = Path.GetPathRoot(entry).Substring(0, 1).ToUpperInvariant()
                 Dim item As New TransferFile With {
                     .SourcePath = entry,
-                    .RelativePath = rootName & "\" & rel,
+                    .RelativePath = rootName & rel,
                     .Size = info.Length,
                     .ModifiedUtc = info.LastWriteTimeUtc}
                 item.Sha256 = Await HashFile(entry, ct)

@@ -174,6 +174,11 @@ Public Module SelfTests
                     Await Sender.Send("127.0.0.1", pairingCode, resumeManifest, receiverCancel, Sub(a, b, c) Return, timeout.Token, port)
                     Check(Await FilePolicy.HashFile(IO.Path.Combine(partialDirectory, "C\Backup\resume.bin"), timeout.Token) = resumeManifest.Files(0).Sha256, "Interrupted transfer resumes and verifies hash")
 
+                    ' The scanned manifest, sent as it is, lands at its relative paths.
+                    Await Sender.Send("127.0.0.1", pairingCode, scanned, receiverCancel, Sub(a, b, c) Return, timeout.Token, port)
+                    Dim scannedDirectory = IO.Path.Combine(destination, "PCTransfer-" & scanned.BatchId())
+                    Check(scanned.Files.All(Function(f) FilePolicy.HashFile(IO.Path.Combine(scannedDirectory, f.RelativePath), timeout.Token).Result = f.Sha256), "Scanned folder transfers at its relative paths")
+
                     Dim duplicateManifest As New Manifest With {.Files = New List(Of TransferFile) From {manifest.Files(0), manifest.Files(0)}}
                     Dim duplicateFailed = False
                     Try
