@@ -14,8 +14,11 @@ Friend Module Program
             ' The capture waits for Shown so the form is laid out. The image goes to the
             ' current directory, and closing the form ends Application.Run.
             AddHandler form.Shown, Sub()
-                                       Using bmp As New Drawing.Bitmap(form.Width, form.Height)
-                                           form.DrawToBitmap(bmp, New Drawing.Rectangle(0, 0, form.Width, form.Height))
+                                       ' Mono's DrawToBitmap paints no child controls, so the window is
+                                       ' copied from the screen once DoEvents has let it paint.
+                                       Application.DoEvents()
+                                       Using bmp As New Drawing.Bitmap(form.Width, form.Height), g = Drawing.Graphics.FromImage(bmp)
+                                           g.CopyFromScreen(form.Location, Drawing.Point.Empty, form.Size)
                                            bmp.Save(IO.Path.Combine(Environment.CurrentDirectory, "interface-preview.png"))
                                        End Using
                                        form.Close()
