@@ -21,6 +21,64 @@ Public Module SelfTests
         Check(failed, name)
     End Function
 
+    ''' <summary>
+    ''' Drives a real MainForm the way a user does, with the checks in its Shown handler.
+    ''' Private controls are reached by reflection.
+    ''' </summary>
+    Private Sub WindowChecks(source As String, destination As String)
+        Dim failure As Exception = Nothing
+        Using form As New MainForm()
+            AddHandler form.Shown, Async Sub()
+                                       Try
+                                           Await DriveWindow(form, source, destination)
+                                       Catch ex As Exception
+                                           failure = ex
+                                       End Try
+                                       form.Close()
+                                   End Sub
+            Application.Run(form)
+        End Using
+        If failure IsNot Nothing Then Throw failure
+    End Sub
+
+    Private Function Member(Of T)(form As MainForm, name As String) As T
+        Return DirectCast(GetType(MainForm).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(form), T)
+    End Function
+
+    Private Async Function DriveWindow(form As MainForm, source As String, destination As String) As Task
+        Dim scanned = Await FilePolicy.Scan({source}, Sub(s) Return, Threading.CancellationToken.None)
+        Dim tree = Member(Of TreeView)(form, "tree"), logBox = Member(Of TextBox)(form, "logBox"), summary = Member(Of Label)(form, "summary")
+        Dim scanButton = Member(Of Button)(form, "scanButton"), sendButton = Member(Of Button)(form, "sendButton")
+
+        scanButton.PerformClick()
+        Dim nothingChecked = logBox.Text.Contains("Select at least one source folder or file.") AndAlso Not sendButton.Enabled
+        ' The folder is added as "Add folder…" adds it, then expanded and checked.
+        Dim folder = DirectCast(GetType(MainForm).GetMethod("MakeNode", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, {source}), TreeNode)
+        tree.Nodes.Add(folder)
+        folder.Expand()
+        folder.Checked = True
+        Dim childrenChecked = folder.Nodes.Count > 0 AndAlso folder.Nodes.Cast(Of TreeNode)().All(Function(n) n.Checked AndAlso n.Tag IsNot Nothing)
+        scanButton.PerformClick()
+        Do While Not scanButton.Enabled : Await Task.Delay(20) : Loop
+        Dim rows = Member(Of ListView)(form, "listing").Items.Cast(Of ListViewItem)().Select(Function(r) r.SubItems(0).Text & "|" & r.SubItems(1).Text & "|" & r.SubItems(2).Text)
+        Dim expected = scanned.Files.Select(Function(f) f.RelativePath & "|" & FilePolicy.Category(f.RelativePath) & "|" & MainForm.FormatSize(f.Size))
+        Check(nothingChecked AndAlso rows.SequenceEqual(expected) AndAlso summary.Text.StartsWith(scanned.Files.Count & " files, ") AndAlso sendButton.Enabled, "Window: Scan selected previews the checked folder and enables Start / Retry")
+
+        folder.Nodes(0).Checked = False
+        Check(childrenChecked AndAlso Not folder.Checked AndAlso Member(Of Manifest)(form, "currentManifest") Is Nothing AndAlso Not sendButton.Enabled, "Window: checking a folder checks its children; unchecking one drops its ancestors and the preview")
+
+        Member(Of TabControl)(form, "tabs").SelectedIndex = 1
+        Dim receivePath = Member(Of TextBox)(form, "receivePath"), receiveCode = Member(Of TextBox)(form, "receiveCode"), listenButton = Member(Of Button)(form, "listenButton")
+        receivePath.Text = IO.Path.Combine(destination, "missing")
+        listenButton.PerformClick()
+        Dim missingRefused = logBox.Text.Contains("Choose an existing destination folder first.") AndAlso listenButton.Text = "Start receiving"
+        receivePath.Text = destination
+        listenButton.PerformClick()
+        Dim started = Text.RegularExpressions.Regex.IsMatch(receiveCode.Text, "^[0-9A-F]{64}:[0-9A-F]{32}$") AndAlso listenButton.Text = "Stop receiving"
+        listenButton.PerformClick()
+        Check(missingRefused AndAlso started AndAlso receiveCode.Text = "", "Window: Start receiving shows a pairing code, and Stop clears it")
+    End Function
+
     Public Async Function Run() As Task(Of Integer)
         ' A GUID-named folder keeps runs apart. The results file has a fixed name and is
         ' overwritten each run.
@@ -37,6 +95,8 @@ Public Module SelfTests
             IO.File.WriteAllBytes(bigFile, RandomBytes(16 * 1024 * 1024))
             Dim emptyFile = IO.Path.Combine(source, "empty.txt")
             IO.File.WriteAllText(emptyFile, "")
+            ' Called before the first Await, so the window runs on the STA main thread.
+            WindowChecks(source, destination)
 
             Dim manifest As New Manifest()
             manifest.Directories.Add("D\Photos\EmptyFolder")
