@@ -311,7 +311,7 @@ Public Class MainForm
                               grid.RowStyles.Add(New RowStyle(SizeType.Absolute, 65))
                               grid.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
                               grid.RowStyles.Add(New RowStyle(SizeType.Absolute, 42))
-                              grid.Controls.Add(New Label With {.Dock = DockStyle.Fill, .Text = "A paired sender requests " & m.Files.Count & " files, " & FormatSize(m.Files.Sum(Function(f) f.Size)) & "." & vbCrLf & "Destination: " & receivePath.Text & "\PCTransfer-" & m.BatchId() & vbCrLf & "Approve only if you recognize this transfer. Existing different files will never be overwritten."}, 0, 0)
+                              grid.Controls.Add(New Label With {.Dock = DockStyle.Fill, .Text = "A paired sender requests " & m.Files.Count & " files, " & FormatSize(m.Files.Sum(Function(f) f.Size)) & "." & vbCrLf & "Destination: " & Path.Combine(receivePath.Text, "PCTransfer-" & m.BatchId()) & vbCrLf & "Approve only if you recognize this transfer. Existing different files will never be overwritten."}, 0, 0)
                               Dim fileList As New TextBox With {.Dock = DockStyle.Fill, .Multiline = True, .ReadOnly = True, .ScrollBars = ScrollBars.Both, .WordWrap = False}
                               fileList.Text = String.Join(vbCrLf, m.Directories.Select(Function(d) "[Folder] " & d).Concat(m.Files.Select(Function(f) f.RelativePath & "   [" & FormatSize(f.Size) & "]")))
                               grid.Controls.Add(fileList, 0, 1)

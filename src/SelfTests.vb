@@ -75,8 +75,17 @@ Public Module SelfTests
         receivePath.Text = destination
         listenButton.PerformClick()
         Dim started = Text.RegularExpressions.Regex.IsMatch(receiveCode.Text, "^[0-9A-F]{64}:[0-9A-F]{32}$") AndAlso listenButton.Text = "Stop receiving"
+        ' The approval dialog is read and closed from inside its modal loop, which counts as Decline.
+        Dim shown = ""
+        form.BeginInvoke(New Action(Sub()
+                                        Dim dialog = Application.OpenForms.Cast(Of Form)().First(Function(f) f.Text = "Approve incoming files")
+                                        shown = dialog.Controls(0).Controls(0).Text
+                                        dialog.Close()
+                                    End Sub))
+        Dim approved = Await DirectCast(GetType(MainForm).GetMethod("ApproveIncoming", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, {scanned}), Task(Of Boolean))
+        Dim named = shown.Contains("Destination: " & IO.Path.Combine(destination, "PCTransfer-" & scanned.BatchId()) & vbCrLf) AndAlso Not approved
         listenButton.PerformClick()
-        Check(missingRefused AndAlso started AndAlso receiveCode.Text = "", "Window: Start receiving shows a pairing code, and Stop clears it")
+        Check(missingRefused AndAlso started AndAlso named AndAlso receiveCode.Text = "", "Window: Start receiving shows a pairing code, the approval names the batch folder, and Stop clears it")
     End Function
 
     Public Async Function Run() As Task(Of Integer)
