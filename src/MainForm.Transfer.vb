@@ -53,7 +53,7 @@ Partial Public Class MainForm
         Try
             ' The tree is disabled while busy, so AfterCheck cannot clear currentManifest
             ' during the send.
-            Await Threading.Tasks.Task.Run(Function() Sender.Send(target, pairingCode, currentManifest, pauseGate, AddressOf ReportProgress, operation.Token, 45873))
+            Await Threading.Tasks.Task.Run(Function() Sender.Send(target, pairingCode, currentManifest, pauseGate, AddressOf ReportProgress, operation.Token, Protocol.TcpPort))
             state.Text = "Complete — destination verified every file."
             Log("Transfer complete. All file hashes verified.")
         Catch ex As Exception

@@ -207,7 +207,7 @@ Public Class MainForm
                                            End If
                                            Try
                                                If Not Directory.Exists(receivePath.Text) Then Throw New IOException("Choose an existing destination folder first.")
-                                               server = New Receiver(receivePath.Text, AddressOf ApproveIncoming, AddressOf Log, AddressOf ReportProgress, 45873)
+                                               server = New Receiver(receivePath.Text, AddressOf ApproveIncoming, AddressOf Log, AddressOf ReportProgress, Protocol.TcpPort)
                                                server.Start(True)
                                                receiveCode.Text = server.PairingCode
                                                listenButton.Text = "Stop receiving"

@@ -32,7 +32,7 @@ Public Class Receiver
             Return Protocol.Fingerprint(cert) & ":" & secret
         End Get
     End Property
-    Public Sub New(folder As String, approval As Func(Of Manifest, Task(Of Boolean)), logger As Action(Of String), progressCallback As Action(Of Long, Long, String), Optional listenPort As Integer = 45873)
+    Public Sub New(folder As String, approval As Func(Of Manifest, Task(Of Boolean)), logger As Action(Of String), progressCallback As Action(Of Long, Long, String), Optional listenPort As Integer = Protocol.TcpPort)
         destination = Path.GetFullPath(folder)
         approve = approval
         log = logger
@@ -46,7 +46,7 @@ Public Class Receiver
         If advertise Then
             ' Discovery uses the fixed UDP port 45872. The reply carries the machine name and the
             ' TCP port.
-            discovery = New UdpClient(45872)
+            discovery = New UdpClient(Protocol.DiscoveryPort)
             Task.Run(AddressOf DiscoverLoop)
         End If
         serving = Task.Run(AddressOf AcceptLoop)

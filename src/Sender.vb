@@ -5,7 +5,7 @@ Imports System.Net.Sockets
 Imports System.Security.Authentication
 
 Public Module Sender
-    Public Async Function Send(host As String, code As String, m As Manifest, pause As Threading.ManualResetEventSlim, progress As Action(Of Long, Long, String), ct As Threading.CancellationToken, Optional port As Integer = 45873) As Task
+    Public Async Function Send(host As String, code As String, m As Manifest, pause As Threading.ManualResetEventSlim, progress As Action(Of Long, Long, String), ct As Threading.CancellationToken, Optional port As Integer = Protocol.TcpPort) As Task
         Dim parts = code.Trim().Split(":"c)
         If parts.Length <> 2 OrElse
            Not System.Text.RegularExpressions.Regex.IsMatch(parts(0), "^[A-Fa-f0-9]{64}$") OrElse
@@ -77,7 +77,7 @@ Public Module Sender
             Next
             For Each t In targets
                 ' A failed send to one address does not stop the other broadcasts.
-                Try : Await u.SendAsync(q, q.Length, New System.Net.IPEndPoint(System.Net.IPAddress.Parse(t), 45872)) : Catch ex As SocketException : End Try
+                Try : Await u.SendAsync(q, q.Length, New System.Net.IPEndPoint(System.Net.IPAddress.Parse(t), Protocol.DiscoveryPort)) : Catch ex As SocketException : End Try
             Next
             ' Waiting stops after 2.5 seconds without an error. Only cancellation by the caller is
             ' rethrown.
@@ -89,7 +89,7 @@ Public Module Sender
                         Dim p = Text.Encoding.UTF8.GetString(a.Buffer).Split("|"c)
                         ' Replies must have three fields and advertise port 45873, whatever port
                         ' Send is later given.
-                        If p.Length <> 3 OrElse p(0) <> "PCTRANSFER_V1" OrElse p(2) <> CInt(45873).ToString() Then Continue While
+                        If p.Length <> 3 OrElse p(0) <> "PCTRANSFER_V1" OrElse p(2) <> Protocol.TcpPort.ToString() Then Continue While
                         r.Add(a.RemoteEndPoint.Address.ToString() & " — " & p(1).Substring(0, Math.Min(p(1).Length, 64)))
                     End While
                 Catch ex As OperationCanceledException When Not ct.IsCancellationRequested
