@@ -136,17 +136,17 @@ Public Class Receiver
                             ' user's approval.
                             connectionTokens.CancelAfter(TimeSpan.FromMinutes(30))
                             Await Protocol.WriteMessage(tls, New WireMessage With {.Kind = "paired"}, connectionTokens.Token)
-                            Dim file = Await Protocol.ReadMessage(tls, connectionTokens.Token)
-                            If file.Kind <> "manifest" OrElse file.Manifest Is Nothing Then Throw New IOException("Expected file list.")
-                            ValidateManifest(file.Manifest)
-                            If Not Await approve(file.Manifest).WaitAsync(connectionTokens.Token) Then
+                            Dim offer = Await Protocol.ReadMessage(tls, connectionTokens.Token)
+                            If offer.Kind <> "manifest" OrElse offer.Manifest Is Nothing Then Throw New IOException("Expected file list.")
+                            ValidateManifest(offer.Manifest)
+                            If Not Await approve(offer.Manifest).WaitAsync(connectionTokens.Token) Then
                                 Await Protocol.WriteMessage(tls, New WireMessage With {.Kind = "rejected", .Text = "Destination declined the file list."}, connectionTokens.Token)
                                 Continue While
                             End If
                             ' Once the list is approved, there is no time limit; only Dispose
                             ' cancels the transfer.
                             connectionTokens.CancelAfter(Timeout.InfiniteTimeSpan)
-                            Await ReceiveBatch(tls, file.Manifest, connectionTokens.Token)
+                            Await ReceiveBatch(tls, offer.Manifest, connectionTokens.Token)
                         End Using
                     End Using
                 End Using
@@ -178,11 +178,11 @@ Public Class Receiver
             If File.Exists(finalPath) Then
                 ' An existing final file is accepted only if it has the same size and hash. Its
                 ' offset is reported as the full size, so no bytes are read for it.
-                Dim resumable = New FileInfo(finalPath).Length <> entry.Size
-                If resumable OrElse Await FilePolicy.HashFile(finalPath, ct) <> entry.Sha256 Then Throw New IOException("Existing destination differs; choose a different receive folder.")
+                Dim sizeDiffers = New FileInfo(finalPath).Length <> entry.Size
+                If sizeDiffers OrElse Await FilePolicy.HashFile(finalPath, ct) <> entry.Sha256 Then Throw New IOException("Existing destination differs; choose a different receive folder.")
                 Await Protocol.WriteMessage(s, New WireMessage With {.Kind = "offset", .Offset = entry.Size}, ct)
             Else
-                Using output As FileStream = New FileStream(partialPath, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None, 128 * 1024, useAsync:=True)
+                Using output As New FileStream(partialPath, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None, 128 * 1024, useAsync:=True)
                     ' A partial longer than the expected size cannot be resumed, so it restarts
                     ' from zero.
                     If output.Length > entry.Size Then output.SetLength(0)

@@ -66,9 +66,9 @@ Public Module Sender
             Dim targets As New HashSet(Of String) From {If(setting, "255.255.255.255")}
             For Each adapter In NetworkInterface.GetAllNetworkInterfaces()
                 If adapter.OperationalStatus = OperationalStatus.Up AndAlso setting Is Nothing Then
-                    For Each u4 In adapter.GetIPProperties().UnicastAddresses
-                        If u4.Address.AddressFamily = AddressFamily.InterNetwork Then
-                            Dim ip = u4.Address.GetAddressBytes(), mask = u4.IPv4Mask.GetAddressBytes(), b(3) As Byte
+                    For Each unicast In adapter.GetIPProperties().UnicastAddresses
+                        If unicast.Address.AddressFamily = AddressFamily.InterNetwork Then
+                            Dim ip = unicast.Address.GetAddressBytes(), mask = unicast.IPv4Mask.GetAddressBytes(), b(3) As Byte
                             For i = 0 To 3 : b(i) = CByte(ip(i) Or (255 Xor mask(i))) : Next
                             targets.Add(New Net.IPAddress(b).ToString())
                         End If
