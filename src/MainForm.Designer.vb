@@ -15,6 +15,6 @@ Partial Class MainForm
     Private ReadOnly scanButton As New Button With {.Text = "Scan selected", .AutoSize = True}
     Private ReadOnly sendButton As New Button With {.Text = "Start / Retry", .AutoSize = True, .Enabled = False}
     Private ReadOnly pauseButton As New Button With {.Text = "Pause", .AutoSize = True, .Enabled = False}
-    Private ReadOnly cancelButton As New Button With {.Text = "Cancel operation", .AutoSize = True, .Enabled = False}
+    Private ReadOnly cancelOperationButton As New Button With {.Text = "Cancel operation", .AutoSize = True, .Enabled = False}
     Private ReadOnly listenButton As New Button With {.Text = "Start receiving", .AutoSize = True}
 End Class

@@ -125,7 +125,7 @@ Public Class MainForm
         splitter.Panel2.Controls.Add(listing)
         grid.Controls.Add(splitter, 0, 3)
         grid.Controls.Add(summary, 0, 4)
-        grid.Controls.Add(Row(sendButton, pauseButton, cancelButton), 0, 5)
+        grid.Controls.Add(Row(sendButton, pauseButton, cancelOperationButton), 0, 5)
         page.Controls.Add(grid)
         tabs.TabPages.Add(page)
 
@@ -165,12 +165,12 @@ Public Class MainForm
                                               pauseButton.Text = "Pause"
                                           End If
                                       End Sub
-        AddHandler cancelButton.Click, Sub(s, e)
-                                           ' Also cancels a running scan, because both scan and
-                                           ' send use `operation`.
-                                           operation?.Cancel()
-                                           pauseGate.Set()
-                                       End Sub
+        AddHandler cancelOperationButton.Click, Sub(s, e)
+                                                    ' Also cancels a running scan, because both scan and
+                                                    ' send use `operation`.
+                                                    operation?.Cancel()
+                                                    pauseGate.Set()
+                                                End Sub
     End Sub
 
     Private Sub BuildReceiveTab()
@@ -296,7 +296,7 @@ Public Class MainForm
         scanButton.Enabled = Not value
         ' Send is offered only when idle and the preview holds at least one file or folder.
         sendButton.Enabled = Not value AndAlso currentManifest IsNot Nothing AndAlso (currentManifest.Files.Count > 0 OrElse currentManifest.Directories.Count > 0)
-        cancelButton.Enabled = value
+        cancelOperationButton.Enabled = value
         ' Always disabled here. SendSelection re-enables it after calling SetBusy(True).
         pauseButton.Enabled = False
     End Sub
