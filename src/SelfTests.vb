@@ -152,7 +152,7 @@ Public Module SelfTests
             Dim acceptState = True
             ' The sender waits on this event: set means run, reset means paused. It starts set so
             ' the early sends are not held.
-            Dim receiverCancel = New Threading.ManualResetEventSlim(True)
+            Dim pauseGate = New Threading.ManualResetEventSlim(True)
             Dim accept As Func(Of Manifest, Task(Of Boolean)) = Function(m)
                 Threading.Interlocked.Increment(receiveCount)
                 Return Task.FromResult(acceptState)
@@ -170,23 +170,23 @@ Public Module SelfTests
                     ' certificate pin. Zeroing only those keeps the rest of the code valid, so the
                     ' failure can only come from the pin.
                     Dim wrongPin = New String("0"c, 64) & pairingCode.Substring(64)
-                    Await MustFail(Function() Sender.Send("127.0.0.1", wrongPin, manifest, receiverCancel, Sub(a, b, c) Return, timeout.Token, port), "Certificate pin mismatch rejected")
+                    Await MustFail(Function() Sender.Send("127.0.0.1", wrongPin, manifest, pauseGate, Sub(a, b, c) Return, timeout.Token, port), "Certificate pin mismatch rejected")
                     ' This keeps the first 65 characters (the pin plus one more) and zeroes the 32
                     ' after them, so only the pairing secret differs.
                     Dim wrongSecret = pairingCode.Substring(0, 65) & New String("0"c, 32)
-                    Await MustFail(Function() Sender.Send("127.0.0.1", wrongSecret, manifest, receiverCancel, Sub(a, b, c) Return, timeout.Token, port), "Wrong pairing secret rejected")
+                    Await MustFail(Function() Sender.Send("127.0.0.1", wrongSecret, manifest, pauseGate, Sub(a, b, c) Return, timeout.Token, port), "Wrong pairing secret rejected")
                     ' receiveCount only rises inside the accept callback, so zero proves neither
                     ' bad pairing reached approval.
                     Check(receiveCount = 0, "Unauthenticated peer cannot reach approval")
                     acceptState = False
                     Dim beforeDecline = receiveCount
-                    Await MustFail(Function() Sender.Send("127.0.0.1", pairingCode, manifest, receiverCancel, Sub(a, b, c) Return, timeout.Token, port), "Destination decline stops transfer")
+                    Await MustFail(Function() Sender.Send("127.0.0.1", pairingCode, manifest, pauseGate, Sub(a, b, c) Return, timeout.Token, port), "Destination decline stops transfer")
                     Check(receiveCount = beforeDecline + 1, "Valid pairing reaches destination approval")
                     Check(IO.Directory.GetFiles(destination, "*", IO.SearchOption.AllDirectories).Length = 0, "No files written before approval")
                     acceptState = True
 
-                    receiverCancel.Reset()
-                    Dim paused = Task.Run(Function() Sender.Send("127.0.0.1", pairingCode, manifest, receiverCancel, Sub(a, b, c) Return, timeout.Token, port))
+                    pauseGate.Reset()
+                    Dim paused = Task.Run(Function() Sender.Send("127.0.0.1", pairingCode, manifest, pauseGate, Sub(a, b, c) Return, timeout.Token, port))
                     ' The 350 ms wait is a timing heuristic. The 16 MiB file should still be
                     ' pending when the check runs.
                     Await Task.Delay(350, timeout.Token)
@@ -194,7 +194,7 @@ Public Module SelfTests
                     ' reporting a misleading pause failure.
                     If paused.IsFaulted Then Await paused
                     Check(Not paused.IsCompleted, "Pause holds transfer")
-                    receiverCancel.Set()
+                    pauseGate.Set()
                     Await paused
                     ' The receiver writes each batch under a folder named from BatchId. Retries of
                     ' the same manifest reuse that folder, which the resume and overwrite checks
@@ -205,14 +205,14 @@ Public Module SelfTests
                     Check(IO.Directory.Exists(IO.Path.Combine(retryDirectory, "D\Photos\EmptyFolder")), "Empty folder preserved")
 
                     ' Resume and verify the already-complete file.
-                    Await Sender.Send("127.0.0.1", pairingCode, manifest, receiverCancel, Sub(a, b, c) Return, timeout.Token, port)
+                    Await Sender.Send("127.0.0.1", pairingCode, manifest, pauseGate, Sub(a, b, c) Return, timeout.Token, port)
                     ' This records a pass only. Reaching this line means the retry send did not
                     ' throw.
                     Check(True, "Retry verifies and skips already complete files")
 
                     ' Existing different content must not be silently overwritten.
                     IO.File.WriteAllText(IO.Path.Combine(retryDirectory, "D\Photos\empty.txt"), "do not overwrite")
-                    Await MustFail(Function() Sender.Send("127.0.0.1", pairingCode, manifest, receiverCancel, Sub(a, b, c) Return, timeout.Token, port), "Existing different file refuses overwrite")
+                    Await MustFail(Function() Sender.Send("127.0.0.1", pairingCode, manifest, pauseGate, Sub(a, b, c) Return, timeout.Token, port), "Existing different file refuses overwrite")
 
                     ' Another destination retains the partial file from an interrupted
                     ' connection. A retry resumes from that file, verifies it, and commits it.
@@ -225,7 +225,7 @@ Public Module SelfTests
                     }}}
                     Using cancelAfterPartial As New Threading.CancellationTokenSource()
                         Await MustFail(Function()
-                                           Return Sender.Send("127.0.0.1", pairingCode, resumeManifest, receiverCancel,
+                                           Return Sender.Send("127.0.0.1", pairingCode, resumeManifest, pauseGate,
                                                               Sub(done, total, name)
                                                                   ' Cancels once 1 MiB (1,048,576 of 16,777,216 bytes)
                                                                   ' has been reported, so a non-empty partial file
@@ -240,11 +240,11 @@ Public Module SelfTests
                     Dim partialDirectory = IO.Path.Combine(destination, "PCTransfer-" & resumeManifest.BatchId())
                     Dim partials = IO.Directory.GetFiles(partialDirectory, "*.part", IO.SearchOption.AllDirectories)
                     Check(partials.Length = 1 AndAlso New IO.FileInfo(partials(0)).Length > 0, "Partial transfer is retained")
-                    Await Sender.Send("127.0.0.1", pairingCode, resumeManifest, receiverCancel, Sub(a, b, c) Return, timeout.Token, port)
+                    Await Sender.Send("127.0.0.1", pairingCode, resumeManifest, pauseGate, Sub(a, b, c) Return, timeout.Token, port)
                     Check(Await FilePolicy.HashFile(IO.Path.Combine(partialDirectory, "C\Backup\resume.bin"), timeout.Token) = resumeManifest.Files(0).Sha256, "Interrupted transfer resumes and verifies hash")
 
                     ' The scanned manifest, sent as it is, lands at its relative paths.
-                    Await Sender.Send("127.0.0.1", pairingCode, scanned, receiverCancel, Sub(a, b, c) Return, timeout.Token, port)
+                    Await Sender.Send("127.0.0.1", pairingCode, scanned, pauseGate, Sub(a, b, c) Return, timeout.Token, port)
                     Dim scannedDirectory = IO.Path.Combine(destination, "PCTransfer-" & scanned.BatchId())
                     Check(scanned.Files.All(Function(f) FilePolicy.HashFile(IO.Path.Combine(scannedDirectory, f.RelativePath), timeout.Token).Result = f.Sha256), "Scanned folder transfers at its relative paths")
 
@@ -262,7 +262,7 @@ Public Module SelfTests
                     Dim traversalManifest As New Manifest With {.Files = New List(Of TransferFile) From {New TransferFile With {
                         .RelativePath = "..\escape.txt", .Sha256 = manifest.Files(0).Sha256, .Size = 0}}}
                     Dim unsafeReceiveCount = receiveCount
-                    Await MustFail(Function() Sender.Send("127.0.0.1", pairingCode, traversalManifest, receiverCancel, Sub(a, b, c) Return, timeout.Token, port), "Network traversal manifest rejected")
+                    Await MustFail(Function() Sender.Send("127.0.0.1", pairingCode, traversalManifest, pauseGate, Sub(a, b, c) Return, timeout.Token, port), "Network traversal manifest rejected")
                     ' An unchanged count shows the path check runs before the approval callback.
                     Check(receiveCount = unsafeReceiveCount, "Unsafe manifest cannot reach approval")
                     Dim corruptManifest As New Manifest With {.Files = New List(Of TransferFile) From {New TransferFile With {
@@ -271,7 +271,7 @@ Public Module SelfTests
                         .Sha256 = New String("0"c, 64),
                         .ModifiedUtc = manifest.Files(0).ModifiedUtc
                     }}}
-                    Await MustFail(Function() Sender.Send("127.0.0.1", pairingCode, corruptManifest, receiverCancel, Sub(a, b, c) Return, timeout.Token, port), "Hash mismatch aborts transfer")
+                    Await MustFail(Function() Sender.Send("127.0.0.1", pairingCode, corruptManifest, pauseGate, Sub(a, b, c) Return, timeout.Token, port), "Hash mismatch aborts transfer")
                     Check(Not IO.File.Exists(IO.Path.Combine(destination, "PCTransfer-" & corruptManifest.BatchId(), "D\Bad\corrupt.bin")), "Unverified content is not published")
                 End Using
             End Using
